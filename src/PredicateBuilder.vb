@@ -14,6 +14,7 @@ Public Module PredicateBuilder
     End Function
 
     ' Funciones Or: si la expresión evalúa verdadero o falso
+    <System.Runtime.CompilerServices.Extension()>
     Public Function [Or](Of T)(ByVal expr1 As Expression(Of Func(Of T, Boolean)), ByVal expr2 As Expression(Of Func(Of T, Boolean))) As Expression(Of Func(Of T, Boolean))
 
         Dim secondBody As InvocationExpression
@@ -32,6 +33,7 @@ Public Module PredicateBuilder
     End Function
 
     ' Funciones And: si la expresión evalúa verdadero o falso
+    <System.Runtime.CompilerServices.Extension()>
     Public Function [And](Of T)(ByVal expr1 As Expression(Of Func(Of T, Boolean)), ByVal expr2 As Expression(Of Func(Of T, Boolean))) As Expression(Of Func(Of T, Boolean))
         Dim secondBody As InvocationExpression
         Try

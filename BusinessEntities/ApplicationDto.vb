@@ -1,0 +1,5 @@
+Public Class ApplicationDto
+
+    Public Property PK_Application As Long
+
+End Class

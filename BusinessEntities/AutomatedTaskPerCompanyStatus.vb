@@ -1,0 +1,6 @@
+Public Class AutomatedTaskPerCompanyStatus
+
+    Public Property IsRunning As Boolean
+    Public Property LastRunDate As Date?
+
+End Class

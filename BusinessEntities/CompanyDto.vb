@@ -1,0 +1,11 @@
+Public Class CompanyDto
+
+    Public Property PK_Company As Long
+    Public Property FK_ApplicationVersion As Long?
+    Public Property Name As String
+    Public Property BillingIdentifier As String
+    Public Property Active As Boolean?
+    Public Property AesHash As String
+    Public Property MasterKey As String
+
+End Class

@@ -1,0 +1,7 @@
+Public Class DataBaseProviderDto
+
+    Public Property PK_DataBaseProvider As Long
+    Public Property Name As String
+    Public Property Description As String
+
+End Class

@@ -1,0 +1,6 @@
+Public Class EncryptedTable
+
+    Public Property Table As String
+    Public Property Columns As List(Of String)
+
+End Class

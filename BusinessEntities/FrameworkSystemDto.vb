@@ -1,0 +1,6 @@
+Public Class FrameworkSystemDto
+
+    Public Property PK_FrameworkSystem As Long
+    Public Property DBVersion As String
+
+End Class

@@ -1,0 +1,16 @@
+Public Class ImageServerDto
+
+    Public Property PK_ImageServer As Long
+    Public Property FK_Company As Long
+    Public Property ConnectionInfo As String
+    Public Property Active As Boolean
+    Public Property _Default As Boolean
+    Public Property FK_DataBaseProvider As Long
+    Public Property ReportingConnectionInfo As String
+    Public Property ConnectionPoolReserved As Integer
+    Public Property ConnectionPoolMinIdle As Integer
+    Public Property ConnectionPoolMaxIdle As Integer
+    Public Property ConnectionPoolMaxConnectionAge As Integer
+    Public Property ConnectionPoolActiveConnectionTimeout As Integer
+
+End Class

@@ -1,0 +1,5 @@
+Public Class Application
+
+    Public Property PK_Application As Long
+
+End Class

@@ -1,0 +1,17 @@
+Public Class ImageServer
+
+    Public Property PK_ImageServer As Long
+    Public Property FK_Company As Long
+    Public Property ConnectionInfo As String
+    Public Property Active As Boolean
+    Public Property _Default As Boolean
+    Public Property FK_DataBaseProvider As Long
+    Public Property ReportingConnectionInfo As String
+    Public Property ConnectionPoolReserved As Integer
+    Public Property ConnectionPoolMinIdle As Integer
+    Public Property ConnectionPoolMaxIdle As Integer
+    Public Property ConnectionPoolMaxConnectionAge As Integer
+    Public Property ConnectionPoolActiveConnectionTimeout As Integer
+    Public Property Company As Company
+
+End Class
