@@ -127,7 +127,7 @@ Public Class OpenAccessContext
             For Each o In added.OrderBy(Function(x) MetaOf(x).GetKey(x) = 0)
                 Dim rows = database.Table(o.GetType())
                 If MetaOf(o).GetKey(o) = 0 Then
-                    MetaOf(o).Key.SetValue(o, Convert.ChangeType(If(rows.Count = 0, 0, rows.Keys.Max()) + 1, MetaOf(o).Key.PropertyType))
+                    MetaOf(o).Key.SetValue(o, If(rows.Count = 0, 0L, rows.Keys.Max()) + 1)
                 End If
                 Dim key = MetaOf(o).GetKey(o)
                 rows(key) = MetaOf(o).Read(o)
