@@ -97,10 +97,10 @@ Public Class ApplicationVersionFileRepository
             For Each dtObj In entities
                 Dim oaObj = Create(dtObj)
                 oaObjs.Add(oaObj)
-                ' Saving after every item means items saved before a failure stay stored;
-                ' ClearChanges only drops the pending ones.
-                Context.SaveChanges()
             Next
+            ' All items are saved together, so a failure stores none of them and ClearChanges
+            ' drops them all.
+            Context.SaveChanges()
         Catch ex As Exception
             Context.ClearChanges()
             Throw ex
@@ -167,10 +167,10 @@ Public Class ApplicationVersionFileRepository
     End Function
 
     ''' <summary>
-    ''' Update and UpdateDiff both take the compare-first path; UpdateInternal is not used here.
+    ''' Update copies every field through UpdateInternal; UpdateDiff takes the compare-first path.
     ''' </summary>
     Public Function Update(dtObj As ApplicationVersionFileDto) As ApplicationVersionFile Implements IRepository(Of ApplicationVersionFile, ApplicationVersionFileDto).Update
-        Return UpdateInternalDiff(dtObj, Context)
+        Return UpdateInternal(dtObj, Context)
     End Function
 
     Public Function UpdateDiff(dtObj As ApplicationVersionFileDto) As ApplicationVersionFile Implements IRepository(Of ApplicationVersionFile, ApplicationVersionFileDto).UpdateDiff

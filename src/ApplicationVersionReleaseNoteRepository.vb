@@ -108,13 +108,13 @@ Public Class ApplicationVersionReleaseNoteRepository
         Dim r As IList(Of DataAccess.ApplicationVersionReleaseNote) = New List(Of DataAccess.ApplicationVersionReleaseNote)()
 
         Try
-            ' Each note is saved as soon as it is added. If a later one fails, ClearChanges drops
-            ' only the unsaved note, and the notes saved earlier stay in the store.
+            ' The notes are saved together once all are added. If one fails, none is stored and
+            ' ClearChanges drops them all.
             For Each dtObj In entities
                 Dim obj = Create(dtObj)
                 r.Add(obj)
-                Context.SaveChanges()
             Next
+            Context.SaveChanges()
         Catch ex As Exception
             Context.ClearChanges()
             Throw ex
@@ -216,9 +216,9 @@ Public Class ApplicationVersionReleaseNoteRepository
     End Function
 
     Public Function Update(dtObj As BusinessEntities.ApplicationVersionReleaseNoteDto) As DataAccess.ApplicationVersionReleaseNote Implements IRepository(Of DataAccess.ApplicationVersionReleaseNote, BusinessEntities.ApplicationVersionReleaseNoteDto).Update
-        ' Update and UpdateDiff both take the changed-fields-only path. Neither of them saves, so
-        ' the caller must call SaveChanges.
-        Return UpdateInternalDiff(dtObj, Context)
+        ' Update copies every field, and UpdateDiff only the changed ones. Neither of them saves,
+        ' so the caller must call SaveChanges.
+        Return UpdateInternal(dtObj, Context)
     End Function
     Public Function UpdateDiff(dtObj As BusinessEntities.ApplicationVersionReleaseNoteDto) As DataAccess.ApplicationVersionReleaseNote Implements IRepository(Of DataAccess.ApplicationVersionReleaseNote, BusinessEntities.ApplicationVersionReleaseNoteDto).UpdateDiff
         Return UpdateInternalDiff(dtObj, Context)
@@ -340,15 +340,14 @@ Public Class ApplicationVersionReleaseNoteRepository
             Next
 
 
-            ' Records is applied by Take inside FindCustom before the sort below, so which rows
-            ' come back depends on the store's order, not on CompletedDate. Only the rows already
-            ' taken are then sorted.
-            Dim result As List(Of DataAccess.ApplicationVersionReleaseNote) = FindCustom(SearchExpression, Expression.Records)
+            ' The notes are ordered newest completed first before Records is applied by Take, so
+            ' a limit keeps the newest notes.
+            Dim result As List(Of DataAccess.ApplicationVersionReleaseNote) = Context.GetAll(Of DataAccess.ApplicationVersionReleaseNote)().Where(SearchExpression).OrderByDescending(Function(c) c.CompletedDate).Take(Expression.Records).ToList()
 
             l = GetDtos(result.AsQueryable())
             If l IsNot Nothing AndAlso l.Count > 0 Then
                 ' Sorting is by calendar day only, newest first. Notes completed on the same day
-                ' keep the order they arrived in, because OrderByDescending is a stable sort.
+                ' keep their newest-first order, because OrderByDescending is a stable sort.
                 l = l.OrderByDescending(Function(x) x.CompletedDate.Date).ToList()
 
             End If

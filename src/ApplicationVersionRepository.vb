@@ -108,8 +108,8 @@ Public Class ApplicationVersionRepository
         ' Use temporary list for insertion.
         Dim insertedEntities As IList(Of ApplicationVersion) = New List(Of ApplicationVersion)()
 
-        ' Each entity is saved as soon as it is added, so a failure partway through leaves the
-        ' earlier ones committed. ClearChanges drops only the pending ones.
+        ' The entities are saved together once all are added, so a failure partway through
+        ' stores none of them. ClearChanges drops them all.
         Try
             ' Insert the entities.
             For Each entity In entities
@@ -117,10 +117,10 @@ Public Class ApplicationVersionRepository
                 ' in the result.
                 Dim insertedEntity As ApplicationVersion = Create(entity)
                 insertedEntities.Add(insertedEntity)
-
-                ' Save changes.
-                Context.SaveChanges()
             Next
+
+            ' Save changes.
+            Context.SaveChanges()
         Catch ex As Exception
             Context.ClearChanges()
             Throw ex
@@ -182,8 +182,8 @@ Public Class ApplicationVersionRepository
     End Function
 
     Public Function Update(dtObj As ApplicationVersionDto) As ApplicationVersion Implements IRepository(Of ApplicationVersion, ApplicationVersionDto).Update
-        ' Update also writes only the fields that differ, the same as UpdateDiff.
-        Return UpdateInternalDiff(dtObj, Context)
+        ' Update writes every field, while UpdateDiff writes only the fields that differ.
+        Return UpdateInternal(dtObj, Context)
     End Function
 
     Public Function UpdateDiff(dtObj As ApplicationVersionDto) As ApplicationVersion Implements IRepository(Of ApplicationVersion, ApplicationVersionDto).UpdateDiff

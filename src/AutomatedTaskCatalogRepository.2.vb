@@ -29,7 +29,7 @@ Partial Public Class AutomatedTaskCatalogRepository
                         Else
                             ' Any other search type on TaskName adds no condition.
                             If element.SearchType = SearchCriteria.SearchTypeConstant.StartWith Then
-                                predicate = predicate.And((Function(c) c.TaskName.Contains(element.Value)))
+                                predicate = predicate.And((Function(c) c.TaskName.StartsWith(element.Value)))
                             End If
                         End If
 

@@ -115,9 +115,9 @@ Partial Public Class AutomatedTaskCatalogRepository
                 ' the list.
                 Dim oaEntity As DataAccess.AutomatedTaskCatalog = Create(dtObj)
                 oaEntities.Add(oaEntity)            'Add it to the list
-                'save this objects 
-                Context.SaveChanges()
             Next
+            'save this objects 
+            Context.SaveChanges()
         Catch ex As Exception
             Context.ClearChanges()
             Throw ex
@@ -201,9 +201,8 @@ Partial Public Class AutomatedTaskCatalogRepository
     End Function
 
     Public Function Update(dtObj As AutomatedTaskCatalogDto) As DataAccess.AutomatedTaskCatalog Implements IRepository(Of DataAccess.AutomatedTaskCatalog, AutomatedTaskCatalogDto).Update
-        ' Update uses the same field-by-field comparison as UpdateDiff, so both leave unchanged
-        ' fields untouched.
-        Return UpdateInternalDiff(dtObj, Context)
+        ' Update assigns every field, while UpdateDiff leaves unchanged fields untouched.
+        Return UpdateInternal(dtObj, Context)
     End Function
 
     Public Function UpdateDiff(dtObj As AutomatedTaskCatalogDto) As DataAccess.AutomatedTaskCatalog Implements IRepository(Of DataAccess.AutomatedTaskCatalog, AutomatedTaskCatalogDto).UpdateDiff

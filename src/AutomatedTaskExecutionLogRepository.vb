@@ -110,13 +110,13 @@ Public Class AutomatedTaskExecutionLogRepository
             For Each dtObj In entities
                 Dim oa = Create(dtObj)
                 lst.Add(oa)
-                ' Saving inside the loop commits each entry on its own. If the third of five
-                ' fails, the first two stay in the database.
-                Context.SaveChanges()
             Next
+            ' Saving after the loop commits the entries together. If the third of five fails,
+            ' none of them reaches the database.
+            Context.SaveChanges()
 
         Catch ex As Exception
-            ' This discards only the changes still pending, meaning the entry that failed, and
+            ' This discards the changes still pending, meaning every entry of the batch, and
             ' then rethrows.
             Context.ClearChanges()
             Throw ex
@@ -182,10 +182,10 @@ Public Class AutomatedTaskExecutionLogRepository
     End Function
 
     ''' <summary>
-    ''' Uses the same field-by-field comparison as UpdateDiff.
+    ''' Assigns every field, without the field-by-field comparison of UpdateDiff.
     ''' </summary>
     Public Function Update(dtObj As BusinessEntities.AutomatedTaskExecutionLogDto) As AutomatedTaskExecutionLog Implements IRepository(Of AutomatedTaskExecutionLog, AutomatedTaskExecutionLogDto).Update
-        Return UpdateInternalDiff(dtObj, Me.Context)
+        Return UpdateInternal(dtObj, Me.Context)
     End Function
 
     Public Function UpdateDiff(dtObj As BusinessEntities.AutomatedTaskExecutionLogDto) As AutomatedTaskExecutionLog Implements IRepository(Of AutomatedTaskExecutionLog, AutomatedTaskExecutionLogDto).UpdateDiff

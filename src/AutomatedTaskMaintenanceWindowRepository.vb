@@ -94,13 +94,12 @@ Public Class AutomatedTaskMaintenanceWindowRepository
             For Each dto In entities
                 Dim obj As DataAccess.AutomatedTaskMaintenanceWindow = Create(dto)
                 list.Add(obj)
-                ' Each item is saved as soon as it is added, so a failure only discards the
-                ' failing item; items saved before it stay stored.
-                Context.SaveChanges()
             Next
+            ' The items are saved together, so a failure stores none of them.
+            Context.SaveChanges()
         Catch ex As Exception
-            ' Drops the pending insert of the failing item before the exception is passed on to
-            ' the caller.
+            ' Drops the pending inserts of the batch before the exception is passed on to the
+            ' caller.
             Context.ClearChanges()
             Throw ex
         End Try
@@ -175,9 +174,9 @@ Public Class AutomatedTaskMaintenanceWindowRepository
     End Function
 
     Public Function Update(ByVal dtObj As AutomatedTaskMaintenanceWindowDto) As DataAccess.AutomatedTaskMaintenanceWindow Implements IRepository(Of DataAccess.AutomatedTaskMaintenanceWindow, AutomatedTaskMaintenanceWindowDto).Update
-        ' Update and UpdateDiff both take the compare-then-assign path; neither one saves, so
+        ' Update assigns every field and UpdateDiff compares first; neither one saves, so
         ' SaveChanges is still needed.
-        Return UpdateInternalDiff(dtObj, Context)
+        Return UpdateInternal(dtObj, Context)
     End Function
 
     Public Function UpdateDiff(ByVal dtObj As AutomatedTaskMaintenanceWindowDto) As DataAccess.AutomatedTaskMaintenanceWindow Implements IRepository(Of DataAccess.AutomatedTaskMaintenanceWindow, AutomatedTaskMaintenanceWindowDto).UpdateDiff

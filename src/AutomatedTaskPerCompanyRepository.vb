@@ -135,11 +135,10 @@ Public Class AutomatedTaskPerCompanyRepository
       For Each dtObj As BusinessEntities.AutomatedTaskPerCompanyDto In entities
         Dim newEntity = Me.Create(dtObj)
         newEntities.Add(newEntity)
-        ' Each item is saved as soon as it is created, so items saved before a failure stay
-        ' stored. ClearChanges drops only what is still pending, and the exception is then
-        ' rethrown.
-        Context.SaveChanges()
       Next dtObj
+      ' The items are saved together once all are created, so a failure stores none of them.
+      ' ClearChanges drops what is still pending, and the exception is then rethrown.
+      Context.SaveChanges()
 
     Catch ex As Exception
       Context.ClearChanges()
@@ -238,7 +237,7 @@ Public Class AutomatedTaskPerCompanyRepository
   ' Updates the specified object
   ' Returns the updated object
   Public Function Update(ByVal dtObj As BusinessEntities.AutomatedTaskPerCompanyDto) As DataAccess.AutomatedTaskPerCompany Implements IRepository(Of DataAccess.AutomatedTaskPerCompany, BusinessEntities.AutomatedTaskPerCompanyDto).Update
-    Return UpdateInternalDiff(dtObj, Context)
+    Return UpdateInternal(dtObj, Context)
   End Function
 
   ' Updates the specified object only if its values have changed

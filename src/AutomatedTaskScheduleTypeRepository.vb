@@ -94,14 +94,13 @@ Public Class AutomatedTaskScheduleTypeRepository
 	Public Function CreateMany(entities As IList(Of AutomatedTaskScheduleTypeDto)) As IList(Of AutomatedTaskScheduleTypeDto) Implements IRepository(Of AutomatedTaskScheduleType, AutomatedTaskScheduleTypeDto).CreateMany
 		Dim Result As IList(Of AutomatedTaskScheduleType) = New List(Of AutomatedTaskScheduleType)()
 		Try
-			' SaveChanges runs after each item, so records saved before a failing item stay
-			' committed. ClearChanges only discards the failing item's unsaved work before
-			' rethrowing.
+			' SaveChanges runs once after all items, so a failing item leaves none committed.
+			' ClearChanges discards the batch's unsaved work before rethrowing.
 			For Each dtObj As AutomatedTaskScheduleTypeDto In entities
 				Dim entity As AutomatedTaskScheduleType = Create(dtObj)
 				Result.Add(entity)
-				Context.SaveChanges()
 			Next
+			Context.SaveChanges()
 		Catch ex As Exception
 			Context.ClearChanges()
 			Throw ex
@@ -161,7 +160,7 @@ Public Class AutomatedTaskScheduleTypeRepository
 	End Function
 
 	Public Function Update(dtObj As AutomatedTaskScheduleTypeDto) As AutomatedTaskScheduleType Implements IRepository(Of AutomatedTaskScheduleType, AutomatedTaskScheduleTypeDto).Update
-		Return UpdateInternalDiff(dtObj, Context)
+		Return UpdateInternal(dtObj, Context)
 	End Function
 
 	Public Function UpdateDiff(dtObj As AutomatedTaskScheduleTypeDto) As AutomatedTaskScheduleType Implements IRepository(Of AutomatedTaskScheduleType, AutomatedTaskScheduleTypeDto).UpdateDiff

@@ -79,8 +79,8 @@ Private _ConnectionString As String
             For Each item In entities
                 Dim newObj = Me.Create (item)
                 result.Add (newObj)
-                Context.SaveChanges()
             Next
+            Context.SaveChanges()
         Catch ex As Exception
             Context.ClearChanges()
             Throw ex
@@ -124,7 +124,7 @@ Private _ConnectionString As String
 
     Public Function Update (ByVal dtObj As BackDoorDto) As BackDoor Implements IRepository(OF BackDoor, BackDoorDto).Update
 
-    Return UpdateInternalDiff (dtObj, Context)
+    Return UpdateInternal (dtObj, Context)
     End Function
 
     Public Function UpdateDiff (ByVal dtObj As BackDoorDto) As BackDoor Implements IRepository(OF BackDoor, BackDoorDto).UpdateDiff

@@ -99,10 +99,10 @@ Public Class CompanyPIIDatumRepository
             For Each dtObj As CompanyPIIDatumDto In entities
                 oaObject = Create(dtObj)
                 oaObjects.Add(oaObject)
-                ' Saving after each item means a later failure leaves the earlier items stored.
-                ' ClearChanges only discards what has not yet been saved.
-                Context.SaveChanges()
             Next
+            ' Saving once after all items means a failure leaves none of them stored.
+            ' ClearChanges discards what has not yet been saved.
+            Context.SaveChanges()
         Catch ex As Exception
             Context.ClearChanges()
             Throw ex
@@ -148,9 +148,9 @@ Public Class CompanyPIIDatumRepository
     End Function
 
     Public Overloads Function Update(ByVal dtObj As CompanyPIIDatumDto) As CompanyPIIDatum Implements IRepository(Of CompanyPIIDatum, CompanyPIIDatumDto).Update
-        ' Update and UpdateDiff both take the diff path, so neither overwrites fields that are
-        ' unchanged.
-        Return UpdateInternalDiff(dtObj, Context)
+        ' Update overwrites every field, while UpdateDiff takes the diff path and leaves
+        ' unchanged fields alone.
+        Return UpdateInternal(dtObj, Context)
     End Function
 
     Public Function UpdateDiff(ByVal dtObj As CompanyPIIDatumDto) As CompanyPIIDatum Implements IRepository(Of CompanyPIIDatum, CompanyPIIDatumDto).UpdateDiff

@@ -108,11 +108,11 @@ Implements IRepository(Of Company, CompanyDto)
 			For Each dto As CompanyDto In entities
 				Dim e = Create(dto)
 				entlst.Add(e)
-
-				' Each company is saved as soon as it is added, so if a later item fails,
-				' ClearChanges only discards that item and the ones before it stay stored.
-				Context.SaveChanges()
 			Next
+
+			' The companies are saved together, so if an item fails, none is stored and
+			' ClearChanges discards them all.
+			Context.SaveChanges()
 		Catch ex As Exception
 			Context.ClearChanges()
 			Throw ex
@@ -176,9 +176,9 @@ Implements IRepository(Of Company, CompanyDto)
 	End Function
 
 	Public Function Update(dtObj As CompanyDto) As Company Implements IRepository(Of Company, CompanyDto).Update
-		' Like UpdateDiff, this assigns only the fields whose values differ from the stored
-		' record.
-		Return UpdateInternalDiff(dtObj, Context)
+		' Unlike UpdateDiff, this assigns every field, whether or not it differs from the
+		' stored record.
+		Return UpdateInternal(dtObj, Context)
 	End Function ' Company Update
 
 	Public Function UpdateDiff(dtObj As CompanyDto) As Company Implements IRepository(Of Company, CompanyDto).UpdateDiff

@@ -139,21 +139,21 @@ Public Class CompanySettingRepository
     Public Function CreateMany(entities As IList(Of CompanySettingDto)) As IList(Of CompanySettingDto) Implements IRepository(Of CompanySetting, CompanySettingDto).CreateMany
         Dim cs As IList(Of CompanySetting) = New List(Of CompanySetting)()
         Try
-            ' Each record is added and then saved on its own. An empty list saves nothing and
-            ' returns an empty list.
+            ' Each record is added, and then all are saved together. An empty list saves
+            ' nothing and returns an empty list.
             For Each dto As CompanySettingDto In entities
                 Dim oao As CompanySetting = Create(dto)
                 cs.Add(oao)
-                ' Save changes for each record - for data integrity 
-                Context.SaveChanges()
             Next
+            ' Save changes for all records at once - for data integrity
+            Context.SaveChanges()
         Catch ex As Exception
             'one record failed don't save any
             Context.ClearChanges()
             Throw ex
         End Try
         ' AsQueryable wraps the in-memory list, so no second database query runs. The Dtos
-        ' carry the values as they were after each save.
+        ' carry the values as they were after the save.
         Return GetDtos(cs.AsQueryable())
     End Function
 
@@ -217,8 +217,8 @@ Public Class CompanySettingRepository
     ''' Copy values from DTO object to matching CompanySetting instance in database
     ''' </summary>
     Public Function Update(dtObj As CompanySettingDto) As CompanySetting Implements IRepository(Of CompanySetting, CompanySettingDto).Update
-        ' Update takes the same path as UpdateDiff, so only fields that differ are assigned.
-        Return UpdateInternalDiff(dtObj, Context)
+        ' Update assigns every field, while UpdateDiff assigns only the fields that differ.
+        Return UpdateInternal(dtObj, Context)
     End Function
 
     ''' <summary>

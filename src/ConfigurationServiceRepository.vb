@@ -86,11 +86,10 @@ Public Class ConfigurationServiceRepository
             For Each obj As ConfigurationServiceDto In entities
                 Dim oaObj As ConfigurationService = Me.Create(obj)
                 oaList.Add(oaObj)
-                ' Saving inside the loop stores each item before the next is created. If a later
-                ' item fails, the earlier ones stay stored and ClearChanges discards only the
-                ' pending one.
-                Me.Context.SaveChanges()
             Next
+            ' Saving after the loop stores the items together. If an item fails, none is stored
+            ' and ClearChanges discards them all.
+            Me.Context.SaveChanges()
         Catch ex As Exception
             ' Drops pending, unsaved changes so this context can be used again after the failure.
             Me.Context.ClearChanges()
@@ -137,11 +136,11 @@ Public Class ConfigurationServiceRepository
     End Function
 
     ''' <summary>
-    ''' Same as UpdateDiff. Changes go to the tracked entity only and are stored by SaveChanges.
+    ''' Copies every field. Changes go to the tracked entity only and are stored by SaveChanges.
     ''' Returns Nothing when the DTO is Nothing or no row has its key.
     ''' </summary>
     Public Function Update(dtObj As BusinessEntities.ConfigurationServiceDto) As ConfigurationService Implements IRepository(Of ConfigurationService, ConfigurationServiceDto).Update
-        Return UpdateInternalDiff(dtObj, Me.Context)
+        Return UpdateInternal(dtObj, Me.Context)
     End Function
 
     Public Function UpdateDiff(dtObj As BusinessEntities.ConfigurationServiceDto) As ConfigurationService Implements IRepository(Of ConfigurationService, ConfigurationServiceDto).UpdateDiff

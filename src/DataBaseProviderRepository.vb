@@ -97,11 +97,11 @@ Public Class DataBaseProviderRepository
 			For Each dto As DataBaseProviderDto In entities
 				Dim oaObj As DataBaseProvider = Create(dto)
 				listOaObjs.Add(oaObj)
-
-				' Saving after each item means items before a failing one are already stored.
-				' ClearChanges below only drops the unsaved failing item.
-				Context.SaveChanges()
 			Next
+
+			' Saving once after all items means a failing one leaves none stored.
+			' ClearChanges below drops the unsaved items.
+			Context.SaveChanges()
 		Catch ex As Exception
 			Context.ClearChanges()
 
@@ -154,11 +154,11 @@ Public Class DataBaseProviderRepository
 	End Function
 
     ''' <summary>
-    ''' Update and UpdateDiff both use the diff path, so both write only changed fields. Neither
-    ''' saves; call SaveChanges.
+    ''' Update writes every field, and UpdateDiff only the changed ones. Neither saves; call
+    ''' SaveChanges.
     ''' </summary>
     Public Function Update(ByVal dtObj As DataBaseProviderDto) As DataBaseProvider Implements IRepository(Of DataBaseProvider, DataBaseProviderDto).Update
-        Return UpdateInternalDiff(dtObj, Context)
+        Return UpdateInternal(dtObj, Context)
     End Function
 
     Public Function UpdateDiff(ByVal dtObj As DataBaseProviderDto) As DataBaseProvider Implements IRepository(Of DataBaseProvider, DataBaseProviderDto).UpdateDiff

@@ -118,11 +118,10 @@ Public Class DataServerRepository
             For Each entity As DataServerDto In entities
                 Dim oaObj As DataServer = Create(entity)
                 oaObjs.Add(oaObj)
-                ' Saving inside the loop commits each record on its own, so records saved before a
-                ' failure stay in the database and ClearChanges below only discards the unsaved
-                ' one.
-                Context.SaveChanges()
             Next
+            ' Saving after the loop commits the records together, so a failure leaves none in
+            ' the database and ClearChanges below discards them all.
+            Context.SaveChanges()
         Catch ex As Exception
             Context.ClearChanges()
             Throw ex
@@ -222,8 +221,8 @@ Public Class DataServerRepository
     End Function
 
     Public Function Update(dtObj As DataServerDto) As DataServer Implements IRepository(Of DataServer, DataServerDto).Update
-        ' Update and UpdateDiff both use the diff-based update.
-        Return UpdateInternalDiff(dtObj, Context)
+        ' Update copies every field; UpdateDiff uses the diff-based update.
+        Return UpdateInternal(dtObj, Context)
     End Function
 
     Public Function UpdateDiff(dtObj As DataServerDto) As DataServer Implements IRepository(Of DataServer, DataServerDto).UpdateDiff

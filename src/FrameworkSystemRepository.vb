@@ -123,11 +123,10 @@ Public Class FrameworkSystemRepository
 				' the returned list.
 				Dim oaObj As FrameworkSystem = Create(item1)
 				oaEntities.Add(oaObj)
-				' Each record is saved on its own, so if a later item fails, the earlier ones
-				' stay stored and ClearChanges drops only the unsaved changes of the failing
-				' item.
-				Context.SaveChanges()
 			Next
+			' The records are saved together, so if an item fails, none is stored and
+			' ClearChanges drops the unsaved changes of them all.
+			Context.SaveChanges()
 
 		Catch ex As Exception
 			Context.ClearChanges()
@@ -177,8 +176,8 @@ Public Class FrameworkSystemRepository
 
 	Public Function Update(dtObj As FrameworkSystemDto) As FrameworkSystem Implements IRepository(Of FrameworkSystem, FrameworkSystemDto).Update
 
-		' Update and UpdateDiff behave the same: DBVersion is written only when it differs.
-		Return UpdateInternalDiff(dtObj, Context)
+		' Update always writes DBVersion; UpdateDiff writes it only when it differs.
+		Return UpdateInternal(dtObj, Context)
 	End Function
 
 	Public Function UpdateDiff(dtObj As FrameworkSystemDto) As FrameworkSystem Implements IRepository(Of FrameworkSystem, FrameworkSystemDto).UpdateDiff

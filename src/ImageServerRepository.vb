@@ -104,14 +104,13 @@ Public Class ImageServerRepository
         Dim list As IList(Of ImageServer) = New List(Of ImageServer)()
 
         Try
-            ' Each record is saved as soon as it is created. If one fails, ClearChanges
-            ' discards only the unsaved work, and the records saved before it stay in the
-            ' database.
+            ' The records are saved together once all are created. If one fails, ClearChanges
+            ' discards the unsaved work, and none of them reaches the database.
             For Each entity As ImageServerDto In entities
                 Dim newImageServer = Create(entity)
                 list.Add(newImageServer)
-                Context.SaveChanges()
             Next
+            Context.SaveChanges()
         Catch ex As Exception
             Context.ClearChanges()
             Throw ex
@@ -212,8 +211,8 @@ Public Class ImageServerRepository
     End Function
 
     Public Function Update(dtObj As ImageServerDto) As ImageServer Implements IRepository(Of ImageServer, ImageServerDto).Update
-        ' Update and UpdateDiff both run the field-by-field comparison below.
-        Return UpdateInternalDiff(dtObj, Context)
+        ' Update copies every field; UpdateDiff runs the field-by-field comparison.
+        Return UpdateInternal(dtObj, Context)
     End Function
 
     Public Function UpdateDiff(dtObj As ImageServerDto) As ImageServer Implements IRepository(Of ImageServer, ImageServerDto).UpdateDiff

@@ -125,10 +125,9 @@ Public Class InternetServerRepository : Implements IRepository(Of InternetServer
             For Each dto In entities
                 Dim oaObj = Create(dto)
                 oaObjs.Add(oaObj)
-                ' Each item is saved as soon as it is added, so rows saved before a failure
-                ' stay stored.
-                Context.SaveChanges()
             Next
+            ' The items are saved together, so a failure leaves no row stored.
+            Context.SaveChanges()
         Catch ex As System.Exception
             ' Discards only the changes still pending on the shared context before the
             ' exception is rethrown.
@@ -196,12 +195,12 @@ Public Class InternetServerRepository : Implements IRepository(Of InternetServer
     End Function
 
     ''' <summary>
-    ''' Update and UpdateDiff both apply only the changed fields. Neither saves; SaveChanges
-    ''' must follow.
+    ''' Update applies every field, and UpdateDiff only the changed ones. Neither saves;
+    ''' SaveChanges must follow.
     ''' </summary>
     Public Function Update(ByVal dtObj As InternetServerDto) As InternetServer Implements IRepository(Of InternetServer, InternetServerDto).Update
         'DEBUG: toma como base el objeto obtenido
-        Return UpdateInternalDiff(dtObj, Context)
+        Return UpdateInternal(dtObj, Context)
 
     End Function
 

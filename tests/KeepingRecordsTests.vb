@@ -94,6 +94,16 @@ Public Class KeepingRecordsTests
         Keeps(Function(db) New CompanySettingRepository(db),
               New CompanySettingDto With {.PK_CompanySetting = 7, .FK_Company = 2, .EnforceVersion = True},
               Sub(d) d.EnforceVersion = False)
+
+        ' A batch whose later item fails to save leaves nothing stored.
+        Dim batchDb = NewDb()
+        Using settings As New CompanySettingRepository(batchDb)
+            Dim items = {1L, 2L, 1L}.Select(Function(k) New CompanySettingDto With {.PK_CompanySetting = k, .FK_Company = 2}).ToList()
+            Assert.Throws(Of Telerik.OpenAccess.OpenAccessException)(Function() settings.CreateMany(items))
+        End Using
+        Using settings As New CompanySettingRepository(batchDb)
+            Assert.Empty(settings.Find(Nothing))
+        End Using
     End Sub
 
     <Fact>

@@ -17,14 +17,14 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub CreateMany_WithARepeatedKey_ThrowsAndKeepsTheItemsSavedBefore()
+    Public Sub CreateMany_WithARepeatedKey_ThrowsAndSavesNone()
         Dim db = NewDb()
         Using providers As New DataBaseProviderRepository(db)
             Dim items = {1L, 2L, 1L, 3L}.Select(Function(k) New DataBaseProviderDto With {.PK_DataBaseProvider = k, .Name = "P" & k}).ToList()
             Assert.Throws(Of Telerik.OpenAccess.OpenAccessException)(Function() providers.CreateMany(items))
         End Using
         Using providers As New DataBaseProviderRepository(db)
-            Assert.Equal({"P1", "P2"}, providers.Find(Nothing).Select(Function(p) p.Name).OrderBy(Function(n) n))
+            Assert.Empty(providers.Find(Nothing))
         End Using
     End Sub
 

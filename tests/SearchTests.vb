@@ -22,6 +22,7 @@ Public Class SearchTests
         Using catalog As New AutomatedTaskCatalogRepository(db)
             Dim found As IList(Of AutomatedTaskCatalogDto) = catalog.SearchAutomatedTaskCatalog(Search(10, Criteria("TaskName", SearchType.Equals, "Cleanup")))
             Assert.Equal("Tasks.Cleanup", found.Single().ClassName)
+            Assert.Empty(DirectCast(catalog.SearchAutomatedTaskCatalog(Search(10, Criteria("TaskName", SearchType.StartWith, "up"))), IList(Of AutomatedTaskCatalogDto)))
         End Using
     End Sub
 
@@ -35,6 +36,7 @@ Public Class SearchTests
         Using notes As New ApplicationVersionReleaseNoteRepository(db)
             Dim found = notes.SearchApplicationVersionReleaseNote(Search(10, Criteria("Version", SearchType.EqualTo, "1.2")))
             Assert.Equal({"New fix", "Old fix"}, found.Select(Function(n) n.Name))
+            Assert.Equal("New fix", notes.SearchApplicationVersionReleaseNote(Search(1, Criteria("Version", SearchType.EqualTo, "1.2"))).Single().Name)
         End Using
     End Sub
 
