@@ -182,9 +182,9 @@ Private _ConnectionString As String
                 'EL tipo tiene que corresponder el nombre de la propiedad de negocio
                 Select Case item.MemberName
                     Case "Name"
-                        If item.SearchType = 1 Then
+                        If item.SearchType = SearchCriteria.SearchTypeConstant.Equal Then
                             exp = PredicateBuilder.And (exp, Function (c) c.UserName = item.Value)
-                        ElseIf item.SearchType = 6 Then
+                        ElseIf item.SearchType = SearchCriteria.SearchTypeConstant.Contains Then
                             exp = PredicateBuilder.And (exp, Function (c) c.UserName.Contains (item.Value))
                         End If
                 End Select
