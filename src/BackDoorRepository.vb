@@ -167,7 +167,7 @@ Private _ConnectionString As String
 
     Public Sub Dispose() Implements IDisposable.Dispose
       Try
-        If (context_ IsNot Nothing)  Then    CType(context_,IDisposable).Dispose
+        If (context_ IsNot Nothing)  Then    context_.Dispose()
       Catch ex as exception
       End Try
     End Sub

@@ -116,7 +116,7 @@ Public Class CompanyPIIDatumRepository
         If dtObj Is Nothing Then Return Nothing
 
         ' Returns Nothing when no row matches the key, and changes apply only after SaveChanges.
-        Dim oaObj = CType(context.GetAll(Of CompanyPIIDatum)().FirstOrDefault(Function(t) t.PK_CompanyPIIData = dtObj.PK_CompanyPIIData), CompanyPIIDatum)
+        Dim oaObj = context.GetAll(Of CompanyPIIDatum)().FirstOrDefault(Function(t) t.PK_CompanyPIIData = dtObj.PK_CompanyPIIData)
 
         If oaObj Is Nothing Then Return Nothing
 
@@ -136,7 +136,7 @@ Public Class CompanyPIIDatumRepository
 
         If dtObj Is Nothing Then Return Nothing
 
-        Dim oaObj = CType(context.GetAll(Of CompanyPIIDatum)().FirstOrDefault(Function(t) t.PK_CompanyPIIData = dtObj.PK_CompanyPIIData), CompanyPIIDatum)
+        Dim oaObj = context.GetAll(Of CompanyPIIDatum)().FirstOrDefault(Function(t) t.PK_CompanyPIIData = dtObj.PK_CompanyPIIData)
 
         If oaObj Is Nothing Then Return Nothing
 
@@ -161,7 +161,7 @@ Public Class CompanyPIIDatumRepository
         If dtObj Is Nothing Then Return
 
         ' A missing row is ignored, and the removal is pending until SaveChanges.
-        Dim oaObj = CType((From t In Context.GetAll(Of CompanyPIIDatum)() Where t.PK_CompanyPIIData = dtObj.PK_CompanyPIIData).FirstOrDefault, CompanyPIIDatum)
+        Dim oaObj = (From t In Context.GetAll(Of CompanyPIIDatum)() Where t.PK_CompanyPIIData = dtObj.PK_CompanyPIIData).FirstOrDefault
 
         ' delete
         If Not oaObj Is Nothing Then

@@ -40,7 +40,7 @@ Public Class ConnectionRepository
             fetchStrategy.LoadWith(Of Company)(Function(x) x.ImageServers)
             ' The strategy is set on the shared context, so it also applies to later queries on
             ' it. Only data and image servers are loaded along with the company.
-            CType(Me.Context, Telerik.OpenAccess.OpenAccessContext).FetchStrategy = fetchStrategy
+            Me.Context.FetchStrategy = fetchStrategy
 
 
             ' With no company for the billing code, FirstOrDefault yields Nothing and replaces the
