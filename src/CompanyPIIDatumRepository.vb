@@ -69,7 +69,7 @@ Public Class CompanyPIIDatumRepository
         Return oaObjects.ToList
     End Function
 
-    Friend Overloads Shared Function CreateInternal(ByVal dtObj As CompanyPIIDatumDto, ByVal context As ContextManagerModel) As CompanyPIIDatum
+    Friend Shared Function CreateInternal(ByVal dtObj As CompanyPIIDatumDto, ByVal context As ContextManagerModel) As CompanyPIIDatum
         If dtObj Is Nothing Then Return Nothing
 
         Dim oaObj As New CompanyPIIDatum
@@ -86,7 +86,7 @@ Public Class CompanyPIIDatumRepository
         Return oaObj
     End Function
 
-    Public Overloads Function Create(ByVal dtObj As CompanyPIIDatumDto) As CompanyPIIDatum Implements IRepository(Of CompanyPIIDatum, CompanyPIIDatumDto).Create
+    Public Function Create(ByVal dtObj As CompanyPIIDatumDto) As CompanyPIIDatum Implements IRepository(Of CompanyPIIDatum, CompanyPIIDatumDto).Create
         Return CreateInternal(dtObj, Context)
     End Function
 
@@ -111,7 +111,7 @@ Public Class CompanyPIIDatumRepository
         Return GetDtos(oaObjects.AsQueryable)
     End Function
 
-    Friend Overloads Shared Function UpdateInternal(ByVal dtObj As CompanyPIIDatumDto, ByVal context As ContextManagerModel) As CompanyPIIDatum
+    Friend Shared Function UpdateInternal(ByVal dtObj As CompanyPIIDatumDto, ByVal context As ContextManagerModel) As CompanyPIIDatum
 
         If dtObj Is Nothing Then Return Nothing
 
@@ -132,7 +132,7 @@ Public Class CompanyPIIDatumRepository
     ''' Assigns only the fields whose values differ. Returns Nothing when no row has the DTO's key,
     ''' and nothing is saved until SaveChanges.
     ''' </summary>
-    Friend Overloads Shared Function UpdateInternalDiff(ByVal dtObj As CompanyPIIDatumDto, ByVal context As ContextManagerModel) As CompanyPIIDatum
+    Friend Shared Function UpdateInternalDiff(ByVal dtObj As CompanyPIIDatumDto, ByVal context As ContextManagerModel) As CompanyPIIDatum
 
         If dtObj Is Nothing Then Return Nothing
 
@@ -147,7 +147,7 @@ Public Class CompanyPIIDatumRepository
         Return oaObj
     End Function
 
-    Public Overloads Function Update(ByVal dtObj As CompanyPIIDatumDto) As CompanyPIIDatum Implements IRepository(Of CompanyPIIDatum, CompanyPIIDatumDto).Update
+    Public Function Update(ByVal dtObj As CompanyPIIDatumDto) As CompanyPIIDatum Implements IRepository(Of CompanyPIIDatum, CompanyPIIDatumDto).Update
         ' Update overwrites every field, while UpdateDiff takes the diff path and leaves
         ' unchanged fields alone.
         Return UpdateInternal(dtObj, Context)
@@ -197,7 +197,7 @@ Public Class CompanyPIIDatumRepository
         Return CompanyPIIDatumDtos
     End Function
 
-    Public Overloads Sub Dispose() Implements IRepository(Of CompanyPIIDatum, CompanyPIIDatumDto).Dispose
+    Public Sub Dispose() Implements IRepository(Of CompanyPIIDatum, CompanyPIIDatumDto).Dispose
         Try
             ' dispose objects
             If Not context_ Is Nothing Then

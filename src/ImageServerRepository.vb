@@ -73,7 +73,7 @@ Public Class ImageServerRepository
     ''' repository's. The key is taken from the DTO. The record is only added here and is not
     ''' written until SaveChanges.
     ''' </summary>
-    Friend Overloads Shared Function CreateInternal(dtObj As ImageServerDto, context As ContextManagerModel) As ImageServer
+    Friend Shared Function CreateInternal(dtObj As ImageServerDto, context As ContextManagerModel) As ImageServer
         If dtObj Is Nothing Then
             Return Nothing
         End If
@@ -123,7 +123,7 @@ Public Class ImageServerRepository
     ''' Copies every field onto the stored record with the same key. Returns Nothing when no
     ''' such record exists, and nothing is written until SaveChanges.
     ''' </summary>
-    Friend Overloads Shared Function UpdateInternal(dtObj As ImageServerDto, context As ContextManagerModel) As ImageServer
+    Friend Shared Function UpdateInternal(dtObj As ImageServerDto, context As ContextManagerModel) As ImageServer
         If dtObj Is Nothing Then
             Return Nothing
         End If
@@ -154,7 +154,7 @@ Public Class ImageServerRepository
     ''' <summary>
     ''' Same as UpdateInternal, but only fields whose values differ are assigned.
     ''' </summary>
-    Friend Overloads Shared Function UpdateInternalDiff(dtObj As ImageServerDto, context As ContextManagerModel) As ImageServer
+    Friend Shared Function UpdateInternalDiff(dtObj As ImageServerDto, context As ContextManagerModel) As ImageServer
         If dtObj Is Nothing Then
             Return Nothing
         End If
