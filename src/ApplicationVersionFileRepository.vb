@@ -227,8 +227,6 @@ Public Class ApplicationVersionFileRepository
 
     Public Function GetCustomApplicationVersionFiles(ByVal idApplicationVersion As Long) As List(Of ApplicationVersionFileDto)
 
-        Dim dtos As List(Of ApplicationVersionFileDto)
-
         Dim lVF As List(Of ApplicationVersionFile) = Nothing
         Try
 
@@ -247,25 +245,22 @@ Public Class ApplicationVersionFileRepository
             Throw ex
         End Try
 
-        dtos = GetDtos(lVF.AsQueryable)
-        Return dtos
+        Return GetDtos(lVF.AsQueryable)
 
     End Function
 
 
     Public Function GetCustomApplicationVersionFile(ByVal idApplicationVersionFile As Long) As ApplicationVersionFileDto
-        Dim dto As ApplicationVersionFileDto
-        Dim oaObjs As ApplicationVersionFile = Nothing
+        Dim oaObj As ApplicationVersionFile = Nothing
 
         Try
             ' Unlike the list method above, this DTO includes FileContent.
-            oaObjs = (From x In Context.ApplicationVersionFiles Where x.PK_ApplicationVersionFile = idApplicationVersionFile).FirstOrDefault
+            oaObj = (From x In Context.ApplicationVersionFiles Where x.PK_ApplicationVersionFile = idApplicationVersionFile).FirstOrDefault
 
         Catch ex As Exception
             Throw ex
         End Try
-        dto = GetDto(oaObjs)
-        Return dto
+        Return GetDto(oaObj)
     End Function
 
     Public Function GetCurrentApplicationVersionFiles(ByVal nVersions As List(Of Long)) As List(Of ApplicationVersionFileDto)

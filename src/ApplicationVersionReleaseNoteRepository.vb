@@ -100,8 +100,7 @@ Public Class ApplicationVersionReleaseNoteRepository
         Return obj
     End Function
     Public Function Create(dtObj As BusinessEntities.ApplicationVersionReleaseNoteDto) As DataAccess.ApplicationVersionReleaseNote Implements IRepository(Of DataAccess.ApplicationVersionReleaseNote, BusinessEntities.ApplicationVersionReleaseNoteDto).Create
-        Dim r As ApplicationVersionReleaseNote = CreateInternal(dtObj, Context)
-        Return r
+        Return CreateInternal(dtObj, Context)
     End Function
 
     Public Function CreateMany(entities As IList(Of BusinessEntities.ApplicationVersionReleaseNoteDto)) As IList(Of BusinessEntities.ApplicationVersionReleaseNoteDto) Implements IRepository(Of DataAccess.ApplicationVersionReleaseNote, BusinessEntities.ApplicationVersionReleaseNoteDto).CreateMany

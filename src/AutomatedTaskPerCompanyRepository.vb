@@ -374,8 +374,7 @@ Public Class AutomatedTaskPerCompanyRepository
         End Select
       Next searchParam
 
-      Dim query As List(Of DataAccess.AutomatedTaskPerCompany) = Nothing
-      query = FindCustom(pred, expression.Records)
+      Dim query As List(Of DataAccess.AutomatedTaskPerCompany) = FindCustom(pred, expression.Records)
       ' Results are mapped with GetCustomDto, so every row found must have a related company,
       ' task catalog and schedule type.
       Return GetCustomDtos(query.AsQueryable)

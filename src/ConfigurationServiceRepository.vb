@@ -27,17 +27,14 @@ Public Class ConfigurationServiceRepository
         ' A missing filter matches every row, so the first row returned is used. With no rows the
         ' result is Nothing.
         If expression Is Nothing Then expression = Function(x) True
-        Dim oaObjs = Context.GetAll(Of ConfigurationService)().Where(expression)
-        Dim oaObj = oaObjs.FirstOrDefault()
-        Dim dtObj = GetDto(oaObj)
-        Return dtObj
+        Dim oaObj = Context.GetAll(Of ConfigurationService)().Where(expression).FirstOrDefault()
+        Return GetDto(oaObj)
     End Function
 
     Public Function Find(expression As System.Linq.Expressions.Expression(Of System.Func(Of ConfigurationService, Boolean))) As System.Collections.Generic.IList(Of ConfigurationServiceDto) Implements IRepository(Of ConfigurationService, ConfigurationServiceDto).Find
         If expression Is Nothing Then expression = Function(x) True
         Dim oaObjs = Context.GetAll(Of ConfigurationService)().Where(expression)
-        Dim dtObjs = GetDtos(oaObjs)
-        Return dtObjs
+        Return GetDtos(oaObjs)
     End Function
 
     Public Sub SetReadOnly()
@@ -95,7 +92,7 @@ Public Class ConfigurationServiceRepository
             Me.Context.ClearChanges()
             Throw ex
         End Try
-        Return Me.GetDtos(oaList.AsQueryable())
+        Return GetDtos(oaList.AsQueryable())
     End Function
         
     ''' <summary>

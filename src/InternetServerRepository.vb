@@ -78,9 +78,7 @@ Public Class InternetServerRepository : Implements IRepository(Of InternetServer
 
         ' These are the tracked entities rather than copies, so any change to them is written
         ' by the next SaveChanges.
-        Dim oaObjs = q.ToList()
-
-        Return oaObjs
+        Return q.ToList()
 
     End Function
 
