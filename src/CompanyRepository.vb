@@ -239,7 +239,7 @@ Implements IRepository(Of Company, CompanyDto)
 
 	Public Function SearchCompany(ByVal expression As FindExpression) As List(Of CompanyDto)
 		Try
-			Dim ex As Expression(Of Func(Of Company, Boolean)) = PredicateBuilder.[True](Of Company)()
+			Dim predicate As Expression(Of Func(Of Company, Boolean)) = PredicateBuilder.[True](Of Company)()
 			' With no criteria the True seed matches every company, limited only by Records.
 			' Member names and search types not listed here are ignored.
 			For Each criteria In expression.SearchParameters
@@ -248,23 +248,23 @@ Implements IRepository(Of Company, CompanyDto)
 						If criteria.SearchType = SearchCriteria.SearchTypeConstant.Equal Then
 							' Each For Each iteration has its own criteria variable, so every
 							' clause keeps its own value when the query runs later in FindCustom.
-							ex = ex.[And](Function(c) c.Name = criteria.Value)
+							predicate = predicate.[And](Function(c) c.Name = criteria.Value)
 						ElseIf criteria.SearchType = SearchCriteria.SearchTypeConstant.Contains Then
-							ex = ex.[And](Function(c) c.Name.Contains(criteria.Value))
+							predicate = predicate.[And](Function(c) c.Name.Contains(criteria.Value))
 						End If
 					Case "BillingIdentifier"
 						If criteria.SearchType = SearchCriteria.SearchTypeConstant.Equal Then
-							ex = ex.[And](Function(c) c.BillingIdentifier = criteria.Value)
+							predicate = predicate.[And](Function(c) c.BillingIdentifier = criteria.Value)
 						ElseIf criteria.SearchType = SearchCriteria.SearchTypeConstant.Contains Then
-							ex = ex.[And](Function(c) c.BillingIdentifier.Contains(criteria.Value))
+							predicate = predicate.[And](Function(c) c.BillingIdentifier.Contains(criteria.Value))
 						End If
 					Case "Active"
 						If criteria.SearchType = SearchCriteria.SearchTypeConstant.Equal Then
-                            ex = ex.[And](Function(c) c.Active = Convert.ToBoolean(criteria.Value))
+                            predicate = predicate.[And](Function(c) c.Active = Convert.ToBoolean(criteria.Value))
                         End If
 				End Select
 			Next
-            Dim data As List(Of Company) = FindCustom(ex, expression.Records)
+            Dim data As List(Of Company) = FindCustom(predicate, expression.Records)
             Return GetDtos(data.AsQueryable())
         Catch ex As Exception
             Throw ex
