@@ -32,7 +32,7 @@ Public Class FrameworkSystemRepository
 	End Property
 
 
-#Region "token"
+#Region "Members"
 	' FindSingle       Returns the single FrameworkSystem object based on the expression.
 	' Find      Returns FrameworkSystem objects based on the expression.
 	' Create Returns new FrameworkSystem object.
@@ -49,22 +49,22 @@ Public Class FrameworkSystemRepository
 			expression = Function(x) True
 		End If
 
-		Dim expr As FrameworkSystem = Context.GetAll(Of FrameworkSystem)().Where(expression).FirstOrDefault()
+		Dim oaObj As FrameworkSystem = Context.GetAll(Of FrameworkSystem)().Where(expression).FirstOrDefault()
 
-		Return GetDto(expr)
+		Return GetDto(oaObj)
 
 	End Function
 
 	Public Function Find(expression As Expression(Of Func(Of FrameworkSystem, Boolean))) As IList(Of FrameworkSystemDto) Implements IRepository(Of FrameworkSystem, FrameworkSystemDto).Find
-		Dim expr As IQueryable(Of FrameworkSystem) = Nothing
+		Dim oaObjects As IQueryable(Of FrameworkSystem) = Nothing
 
 		If (expression Is Nothing) Then
 			expression = Function(x) True
 		End If
 
-		expr = Context.GetAll(Of FrameworkSystem)().Where(expression)
+		oaObjects = Context.GetAll(Of FrameworkSystem)().Where(expression)
 
-		Return GetDtos(expr)
+		Return GetDtos(oaObjects)
 
 	End Function
 
@@ -84,10 +84,10 @@ Public Class FrameworkSystemRepository
 		End If
 
 		' CInt throws OverflowException when records exceeds Int32.MaxValue.
-		Dim expr As IQueryable(Of FrameworkSystem) = Context.GetAll(Of FrameworkSystem)().Where(expression).Take(CInt(records))
+		Dim oaObjects As IQueryable(Of FrameworkSystem) = Context.GetAll(Of FrameworkSystem)().Where(expression).Take(CInt(records))
 
 		' Returns entities still attached to the context, not DTOs.
-		Return expr.ToList()
+		Return oaObjects.ToList()
 
 	End Function
 
@@ -118,10 +118,10 @@ Public Class FrameworkSystemRepository
 		Dim oaEntities As IList(Of FrameworkSystem) = New List(Of FrameworkSystem)
 
 		Try
-			For Each item1 As FrameworkSystemDto In entities
+			For Each dtObj As FrameworkSystemDto In entities
 				' A Nothing item gives a Nothing entity, which ends up as a Nothing entry in
 				' the returned list.
-				Dim oaObj As FrameworkSystem = Create(item1)
+				Dim oaObj As FrameworkSystem = Create(dtObj)
 				oaEntities.Add(oaObj)
 			Next
 			' The records are saved together, so if an item fails, none is stored and
@@ -210,12 +210,12 @@ Public Class FrameworkSystemRepository
 			Return Nothing
 		End If
 
-		Dim dto_1 As New FrameworkSystemDto()
+		Dim dtObj As New FrameworkSystemDto()
 
-		dto_1.PK_FrameworkSystem = oaObj.PK_FrameworkSystem
-		dto_1.DBVersion = oaObj.DBVersion
+		dtObj.PK_FrameworkSystem = oaObj.PK_FrameworkSystem
+		dtObj.DBVersion = oaObj.DBVersion
 
-		Return dto_1
+		Return dtObj
 
 	End Function
 
