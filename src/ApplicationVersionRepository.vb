@@ -39,9 +39,9 @@ Public Class ApplicationVersionRepository
         ' A Nothing predicate matches every record. The first match is returned, or Nothing
         ' when there is none.
         If expression Is Nothing Then expression = Function(x) True
-        Dim linqQuery = Context.GetAll(Of ApplicationVersion)().Where(expression).FirstOrDefault()
+        Dim oaObj = Context.GetAll(Of ApplicationVersion)().Where(expression).FirstOrDefault()
 
-        Return GetDto(linqQuery)
+        Return GetDto(oaObj)
     End Function
 
     Public Function Find(expression As Expression(Of Func(Of ApplicationVersion, Boolean))) As IList(Of ApplicationVersionDto) Implements IRepository(Of ApplicationVersion, ApplicationVersionDto).Find
@@ -141,15 +141,15 @@ Public Class ApplicationVersionRepository
     Friend Shared Function UpdateInternal(dtObj As ApplicationVersionDto, context As ContextManagerModel) As ApplicationVersion
         If dtObj Is Nothing Then Return Nothing
 
-        Dim linqQuery = (From t In context.GetAll(Of ApplicationVersion)() Where t.PK_ApplicationVersion = dtObj.PK_ApplicationVersion Select t).FirstOrDefault()
-        If (linqQuery Is Nothing) Then Return Nothing
+        Dim oaObj = (From t In context.GetAll(Of ApplicationVersion)() Where t.PK_ApplicationVersion = dtObj.PK_ApplicationVersion Select t).FirstOrDefault()
+        If (oaObj Is Nothing) Then Return Nothing
 
-        linqQuery.FK_Application = dtObj.FK_Application
-        linqQuery.Version = dtObj.Version
-        linqQuery.IsCurrent = dtObj.IsCurrent
-        linqQuery.PublishDate = dtObj.PublishDate
-        linqQuery.Active = dtObj.Active
-        Return linqQuery
+        oaObj.FK_Application = dtObj.FK_Application
+        oaObj.Version = dtObj.Version
+        oaObj.IsCurrent = dtObj.IsCurrent
+        oaObj.PublishDate = dtObj.PublishDate
+        oaObj.Active = dtObj.Active
+        Return oaObj
     End Function
 
     ''' <summary>
@@ -159,26 +159,26 @@ Public Class ApplicationVersionRepository
     Friend Shared Function UpdateInternalDiff(dtObj As ApplicationVersionDto, context As ContextManagerModel) As ApplicationVersion
         If dtObj Is Nothing Then Return Nothing
 
-        Dim linqQuery = (From t In context.GetAll(Of ApplicationVersion)() Where t.PK_ApplicationVersion = dtObj.PK_ApplicationVersion Select t).FirstOrDefault()
-        If (linqQuery Is Nothing) Then Return Nothing
+        Dim oaObj = (From t In context.GetAll(Of ApplicationVersion)() Where t.PK_ApplicationVersion = dtObj.PK_ApplicationVersion Select t).FirstOrDefault()
+        If (oaObj Is Nothing) Then Return Nothing
 
-        If (linqQuery.FK_Application <> dtObj.FK_Application) Then
-            linqQuery.FK_Application = dtObj.FK_Application
+        If (oaObj.FK_Application <> dtObj.FK_Application) Then
+            oaObj.FK_Application = dtObj.FK_Application
         End If
-        If (linqQuery.Version <> dtObj.Version) Then
-            linqQuery.Version = dtObj.Version
+        If (oaObj.Version <> dtObj.Version) Then
+            oaObj.Version = dtObj.Version
         End If
-        If (linqQuery.IsCurrent <> dtObj.IsCurrent) Then
-            linqQuery.IsCurrent = dtObj.IsCurrent
+        If (oaObj.IsCurrent <> dtObj.IsCurrent) Then
+            oaObj.IsCurrent = dtObj.IsCurrent
         End If
-        If (linqQuery.PublishDate <> dtObj.PublishDate) Then
-            linqQuery.PublishDate = dtObj.PublishDate
+        If (oaObj.PublishDate <> dtObj.PublishDate) Then
+            oaObj.PublishDate = dtObj.PublishDate
         End If
-        If (linqQuery.Active <> dtObj.Active) Then
-            linqQuery.Active = dtObj.Active
+        If (oaObj.Active <> dtObj.Active) Then
+            oaObj.Active = dtObj.Active
         End If
 
-        Return linqQuery
+        Return oaObj
     End Function
 
     Public Function Update(dtObj As ApplicationVersionDto) As ApplicationVersion Implements IRepository(Of ApplicationVersion, ApplicationVersionDto).Update
@@ -197,11 +197,11 @@ Public Class ApplicationVersionRepository
     Public Sub Delete(dtObj As ApplicationVersionDto) Implements IRepository(Of ApplicationVersion, ApplicationVersionDto).Delete
         If dtObj Is Nothing Then Return
 
-        Dim linqQuery = (From t In Context.GetAll(Of ApplicationVersion)() Where t.PK_ApplicationVersion = dtObj.PK_ApplicationVersion Select t).FirstOrDefault()
+        Dim oaObj = (From t In Context.GetAll(Of ApplicationVersion)() Where t.PK_ApplicationVersion = dtObj.PK_ApplicationVersion Select t).FirstOrDefault()
 
-        If linqQuery Is Nothing Then Exit Sub
+        If oaObj Is Nothing Then Exit Sub
         ' The deletion is pending until SaveChanges is called. An unknown key is ignored.
-        Context.Delete(linqQuery)
+        Context.Delete(oaObj)
 
     End Sub
 
@@ -302,7 +302,7 @@ Public Class ApplicationVersionRepository
         Return ApplicationVersionEntityResult
     End Function
 
-    Public Function GetApplicationVersions() As List(Of [String])
+    Public Function GetApplicationVersions() As List(Of String)
         Dim ApplicationVersions As New List(Of String)()
         Try
             ' Uses its own short-lived context, so the repository's shared context is neither

@@ -39,9 +39,9 @@ Public Class AutomatedTaskMaintenanceWindowRepository
             expression = Function(x) True
         End If
 
-        Dim oaObj As IQueryable(Of DataAccess.AutomatedTaskMaintenanceWindow)
-        oaObj = Context.GetAll(Of DataAccess.AutomatedTaskMaintenanceWindow)().Where(expression)
-        Return GetDtos(oaObj)
+        Dim oaObjects As IQueryable(Of DataAccess.AutomatedTaskMaintenanceWindow)
+        oaObjects = Context.GetAll(Of DataAccess.AutomatedTaskMaintenanceWindow)().Where(expression)
+        Return GetDtos(oaObjects)
     End Function
 
     Public Sub SetReadOnly()
@@ -56,12 +56,12 @@ Public Class AutomatedTaskMaintenanceWindowRepository
             expression = Function(x) True
         End If
 
-        Dim oaObj As IQueryable(Of DataAccess.AutomatedTaskMaintenanceWindow)
+        Dim oaObjects As IQueryable(Of DataAccess.AutomatedTaskMaintenanceWindow)
         ' CInt throws OverflowException when records is above Int32.MaxValue.
-        oaObj = Context.GetAll(Of DataAccess.AutomatedTaskMaintenanceWindow)().Where(expression).Take(CInt(records))
+        oaObjects = Context.GetAll(Of DataAccess.AutomatedTaskMaintenanceWindow)().Where(expression).Take(CInt(records))
         ' Returns the attached entities rather than DTOs, so changes made to them are written by
         ' the next SaveChanges on this context.
-        Return oaObj.ToList()
+        Return oaObjects.ToList()
     End Function
 
     Friend Shared Function CreateInternal(ByVal dtObj As AutomatedTaskMaintenanceWindowDto, ByVal context As DataAccess.ContextManagerModel) As DataAccess.AutomatedTaskMaintenanceWindow
@@ -113,8 +113,8 @@ Public Class AutomatedTaskMaintenanceWindowRepository
             Return Nothing
         End If
 
-        Dim oaObj = context.GetAll(Of DataAccess.AutomatedTaskMaintenanceWindow)()
-        Dim result = (From t In oaObj
+        Dim oaObjects = context.GetAll(Of DataAccess.AutomatedTaskMaintenanceWindow)()
+        Dim result = (From t In oaObjects
                       Where t.PK_AutomatedTaskMaintenanceWindow = dtObj.PK_AutomatedTaskMaintenanceWindow
                       Select t).FirstOrDefault()
 
@@ -137,8 +137,8 @@ Public Class AutomatedTaskMaintenanceWindowRepository
             Return Nothing
         End If
 
-        Dim oaObj = context.GetAll(Of DataAccess.AutomatedTaskMaintenanceWindow)()
-        Dim result = (From t In oaObj
+        Dim oaObjects = context.GetAll(Of DataAccess.AutomatedTaskMaintenanceWindow)()
+        Dim result = (From t In oaObjects
                       Where t.PK_AutomatedTaskMaintenanceWindow = dtObj.PK_AutomatedTaskMaintenanceWindow
                       Select t).FirstOrDefault()
 
@@ -188,8 +188,8 @@ Public Class AutomatedTaskMaintenanceWindowRepository
             Return
         End If
 
-        Dim oaObj = Context.GetAll(Of DataAccess.AutomatedTaskMaintenanceWindow)()
-        Dim result = (From t In oaObj
+        Dim oaObjects = Context.GetAll(Of DataAccess.AutomatedTaskMaintenanceWindow)()
+        Dim result = (From t In oaObjects
                       Where t.PK_AutomatedTaskMaintenanceWindow = dtObj.PK_AutomatedTaskMaintenanceWindow
                       Select t).FirstOrDefault()
 

@@ -41,9 +41,9 @@ Public Class AutomatedTaskPerCompanyRepository
     End If
     ' A Nothing expression matches every row. No ordering is applied, so when several rows
     ' match, which one comes first is not fixed by this code.
-    Dim query = Context.GetAll(Of AutomatedTaskPerCompany).Where(expression).FirstOrDefault
+    Dim oaObj = Context.GetAll(Of AutomatedTaskPerCompany).Where(expression).FirstOrDefault
 
-    Return GetDto(query)
+    Return GetDto(oaObj)
   End Function
 
   ' Returns a  collection according to the expression provided
@@ -398,9 +398,9 @@ Public Class AutomatedTaskPerCompanyRepository
     If expression Is Nothing Then
       expression = Function(x) True
     End If
-    Dim query = Context.GetAll(Of AutomatedTaskPerCompany).Where(expression).FirstOrDefault
+    Dim oaObj = Context.GetAll(Of AutomatedTaskPerCompany).Where(expression).FirstOrDefault
 
-    Return GetCustomDto(query)
+    Return GetCustomDto(oaObj)
 
   End Function
 

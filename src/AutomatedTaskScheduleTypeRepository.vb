@@ -34,9 +34,9 @@ Public Class AutomatedTaskScheduleTypeRepository
 
 		' With no OrderBy, which of several matching rows comes back is not fixed. Nothing is
 		' returned when no row matches.
-		Dim results As AutomatedTaskScheduleType = Context.GetAll(Of AutomatedTaskScheduleType)().Where(expression).FirstOrDefault()
+		Dim entity As AutomatedTaskScheduleType = Context.GetAll(Of AutomatedTaskScheduleType)().Where(expression).FirstOrDefault()
 
-		Return GetDto(results)
+		Return GetDto(entity)
 	End Function
 
 	Public Function Find(expression As System.Linq.Expressions.Expression(Of System.Func(Of SOLNEVAN.ContextManager.Services.DataAccess.AutomatedTaskScheduleType, Boolean))) As IList(Of AutomatedTaskScheduleTypeDto) Implements IRepository(Of AutomatedTaskScheduleType, AutomatedTaskScheduleTypeDto).Find

@@ -231,8 +231,8 @@ Public Class ConfigurationServiceRepository
 
                 End Select
             Next
-            Dim oaObj = FindCustom(predicate, expression.Records)
-            Return GetDtos(oaObj.AsQueryable())
+            Dim oaObjs = FindCustom(predicate, expression.Records)
+            Return GetDtos(oaObjs.AsQueryable())
         Catch ex As System.Exception
             Throw ex
         End Try

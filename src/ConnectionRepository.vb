@@ -65,18 +65,18 @@ Public Class ConnectionRepository
 
 
     Private Function GetEncryptedColumns(Company As Company) As List(Of EncryptedTable)
-        Dim x As New List(Of EncryptedTable)
+        Dim encryptedTables As New List(Of EncryptedTable)
 
         Try
             ' One entry per table: rows (T1,A), (T1,B), (T2,C) give T1 with [A,B] and T2 with [C].
             ' A company without rows gets an empty list.
-            x = (From p In Me.Context.CompanyPIIData.Where(Function(p) p.FK_Company = Company.PK_Company) Group By key = p.PIITable Into EGroup = Group Select New EncryptedTable With {.Table = key, .Columns = EGroup.Select(Function(p) p.PIIColumn).ToList()}).ToList
+            encryptedTables = (From p In Me.Context.CompanyPIIData.Where(Function(p) p.FK_Company = Company.PK_Company) Group By key = p.PIITable Into EGroup = Group Select New EncryptedTable With {.Table = key, .Columns = EGroup.Select(Function(p) p.PIIColumn).ToList()}).ToList
 
         Catch ex As Exception
             Throw
         End Try
 
-        Return x
+        Return encryptedTables
     End Function
 
     Protected Overridable Sub Dispose(disposing As Boolean)
