@@ -1,4 +1,4 @@
-''' <summary>Jobs 25 to 36: the custom queries, each on rows the test made.</summary>
+''' <summary>The custom queries, each on rows the test made.</summary>
 Public Class CustomQueryTests
 
     Private Shared Function File(key As Long, version As Long, name As String, content As Byte()) As ApplicationVersionFileDto

@@ -1,4 +1,4 @@
-''' <summary>Jobs 1 to 18: each repository keeps its records.</summary>
+''' <summary>Each repository keeps its records.</summary>
 Public Class KeepingRecordsTests
 
     Private Shared ReadOnly Day As New Date(2026, 3, 4, 5, 6, 7)

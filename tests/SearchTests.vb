@@ -1,6 +1,6 @@
 Imports SearchType = SOLNEVAN.ContextManager.Services.BusinessEntities.SearchCriteria.SearchTypeConstant
 
-''' <summary>Jobs 19 to 24, searching with a FindExpression, then the branches they rest on.</summary>
+''' <summary>Searching with a FindExpression, then the branches the searches rest on.</summary>
 Public Class SearchTests
 
     Private Shared Function Names(companies As IEnumerable(Of CompanyDto)) As String
